@@ -36,10 +36,10 @@ Public Class WebRequestUtil
         _Stream.Close()
 
         ' Non-success HTTP statuses surface here as a WebException, not as a returned body.
-        Dim _HttpWebResponse As System.Net.HttpWebResponse = CType(_HttpWebRequest.GetResponse(), System.Net.HttpWebResponse)
+        Dim _WebResponse As System.Net.WebResponse = _HttpWebRequest.GetResponse()
         ' The response is decoded as UTF-8 whatever charset the server declares.
-        Using responseStream As New System.IO.StreamReader(_HttpWebResponse.GetResponseStream(), System.Text.Encoding.UTF8)
-            Post = responseStream.ReadToEnd
+        Using responseReader As New System.IO.StreamReader(_WebResponse.GetResponseStream(), System.Text.Encoding.UTF8)
+            Post = responseReader.ReadToEnd
         End Using
 
 
