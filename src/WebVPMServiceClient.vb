@@ -18,7 +18,7 @@ Public Class WebVPMServiceClient
 
     Public Function StoreTransData(ByVal TransData As TransactionPaymentData) As RequestPageRedirectionInfo
         Dim text As String = WebVPMServiceClient.GetJsonString(TransData)
-        Dim rawResult = New WebRequestUtil().Post(text, ServiceUrl & "?op=StoreTransData", WebRequestUtil.ContentTypes.JSON)
+        Dim rawResult = New WebRequestUtil().Post(text, ServiceUrl & "?op=" & STORE_TRANS_DATA, WebRequestUtil.ContentTypes.JSON)
         Return WebVPMServiceClient.GetObjectFromJson(Of RequestPageRedirectionInfo)(rawResult)
     End Function
 
@@ -35,7 +35,7 @@ Public Class WebVPMServiceClient
         resultRequest.IsFailsafeNotification = IsFailsafeNotificationResponse
 
         Dim text As String = WebVPMServiceClient.GetJsonString(resultRequest)
-        Dim rawResult = New WebRequestUtil().Post(text, ServiceUrl & "?op=GetPaymentResult", WebRequestUtil.ContentTypes.JSON)
+        Dim rawResult = New WebRequestUtil().Post(text, ServiceUrl & "?op=" & GET_PAYMENT_RESULT, WebRequestUtil.ContentTypes.JSON)
         Return WebVPMServiceClient.GetObjectFromJson(Of PaymentResult)(rawResult)
     End Function
 
@@ -49,7 +49,7 @@ Public Class WebVPMServiceClient
         req.RefundNotes = refundNotes
         req.RefundAmountInCents = refundAmountInCents
         Dim json = WebVPMServiceClient.GetJsonString(req)
-        Dim rawResult = New WebRequestUtil().Post(json, Me.ServiceUrl & "?op=RefundPayment", WebRequestUtil.ContentTypes.JSON)
+        Dim rawResult = New WebRequestUtil().Post(json, Me.ServiceUrl & "?op=" & REFUND_PAYMENT, WebRequestUtil.ContentTypes.JSON)
         Return WebVPMServiceClient.GetObjectFromJson(Of ClientContracts.Refunds.RefundPaymentResponse)(rawResult)
     End Function
 
