@@ -25,7 +25,7 @@ Public Class WebVPMServiceClient
     Public Sub StoreOrderContentXml(ByVal paymentToken As String, ByVal orderContentXml As String)
         ' The token goes into the query string exactly as given, so it must already be safe to
         ' use in a URL.
-        Dim rawResult = New WebRequestUtil().Post(orderContentXml, String.Format("{0}?op={1}&token={2}", Me.ServiceUrl, WebVPMServiceClient.STORE_ORDER_CONTENT, paymentToken), WebRequestUtil.ContentTypes.JSON)
+        Call New WebRequestUtil().Post(orderContentXml, String.Format("{0}?op={1}&token={2}", Me.ServiceUrl, WebVPMServiceClient.STORE_ORDER_CONTENT, paymentToken), WebRequestUtil.ContentTypes.JSON)
     End Sub
 
     Public Function GetPaymentResult(ByVal Token As String, Optional ByVal IsFailsafeNotificationResponse As Boolean = False) As PaymentResult
